@@ -1,15 +1,19 @@
+Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports Microsoft.Win32
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Module Helpers
+' Each test drives the program's own forms; what a test leaves open is closed after it.
+Public MustInherit Class ProgramTest
+    Implements IDisposable
 
     ' Answers the program's message boxes in turn and keeps their texts.
-    Public Function AnswerMessageBoxes(ByVal ParamArray answers() As DialogResult) As List(Of String)
+    Protected Shared Function AnswerMessageBoxes(ByVal ParamArray answers() As DialogResult) As List(Of String)
         Dim texts As New List(Of String)
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick,
@@ -27,10 +31,31 @@ Module Helpers
         Return texts
     End Function
 
-    Public Function ClosedPort() As Integer
+    Protected Shared Function ClosedPort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         ClosedPort = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
     End Function
-End Module
+
+    ' The server stand-in on a free port, reached through the default proxy as through http_proxy.
+    Protected Shared Sub StartServer(ByVal version As String)
+        Dim port As Integer = ClosedPort()
+        Call New ModServer.Server(port, version, GetType(ProgramTest).Assembly.Location).Start()
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port)
+    End Sub
+
+    ' A stand-in game install, where the program's registry value points.
+    Protected Shared Function NewGame() As String
+        Dim game As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Path.Combine(game, "Interface", "AddOns"))
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Blizzard Entertainment\World of Warcraft", "InstallPath", game & "/")
+        Return game
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each form As Form In Application.OpenForms.Cast(Of Form).ToList()
+            form.Close()
+        Next
+    End Sub
+End Class

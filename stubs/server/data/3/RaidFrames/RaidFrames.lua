@@ -1,0 +1,4 @@
+-- RaidFrames
+local frame = CreateFrame("Frame")
+frame:RegisterEvent("PLAYER_LOGIN")
+frame:SetScript("OnEvent", function() print("RaidFrames loaded") end)
