@@ -271,6 +271,7 @@ Public Class UICentral
                         Dim responseStream As Object = response.GetResponseStream()
                         Dim inputStream(1024) As Byte
                         responseStream.Read(inputStream, 0, 1024)
+                        response.Close()
                         Dim responseContents As Object = System.Text.Encoding.ASCII.GetString(inputStream).TrimEnd(Chr(0))
                         Dim ModData As Object = Split(responseContents, ";")
 
@@ -336,6 +337,7 @@ Public Class UICentral
         Dim responseStream As Object = response.GetResponseStream()
         Dim inputStream(256) As Byte
         responseStream.Read(inputStream, 0, 256)
+        response.Close()
         Return System.Text.Encoding.ASCII.GetString(inputStream)
     End Function
 

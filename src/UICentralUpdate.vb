@@ -19,6 +19,7 @@ Public Class UICentralUpdate
             UpdateResponse = UpdateRequest.GetResponse()
             UpdateStream = UpdateResponse.GetResponseStream()
             UpdateStream.Read(UpdateVersionByte, 0, 32)
+            UpdateResponse.Close()
             UpdateVersionString = System.Text.Encoding.ASCII.GetString(UpdateVersionByte)
 
             If UpdateVersionString = 0 Then
