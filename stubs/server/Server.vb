@@ -59,7 +59,7 @@ Public Class Server
     End Function
 
     Private Shared Function Page(ByVal body As String) As String
-        Return "<html><body><h3>UI Central</h3>" & body & "</body></html>"
+        Return "<html><body><h3>UI Central</h3><a href=""index.php"">Your mods</a><br /><br />" & body & "</body></html>"
     End Function
 
     Private Sub Answer(ByVal context As HttpListenerContext)

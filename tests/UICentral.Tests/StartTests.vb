@@ -8,7 +8,7 @@ Public Class StartTests
     <Fact>
     Public Sub UnreachableUpdateServerIsReported()
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & ClosedPort())
-        Dim messages As List(Of String) = AnswerMessageBoxes(DialogResult.OK)
+        Dim messages As List(Of String) = AnswerMessageBoxes(Function(text) DialogResult.OK)
 
         MyProject.Forms.UICentral.Show()
 
@@ -31,7 +31,7 @@ Public Class StartTests
     <Fact>
     Public Sub ServerDownForMaintenanceClosesTheProgram()
         StartServer("0")
-        Dim messages As List(Of String) = AnswerMessageBoxes(DialogResult.OK)
+        Dim messages As List(Of String) = AnswerMessageBoxes(Function(text) DialogResult.OK)
         Dim main As UICentralNamespace.UICentral = MyProject.Forms.UICentral
 
         main.Show()
