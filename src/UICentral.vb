@@ -152,6 +152,7 @@ Public Class UICentral
             stream.Close()
             SaveFile.Close()
         Catch ex As Exception
+            SaveFile.Close()
             WebBrowser1.Document.GetElementById("view").InnerHtml &= "<br />An error was encountered while attempting to download the mod."
             WebBrowser1.AllowNavigation = True
             Exit Sub
