@@ -238,7 +238,7 @@ Public Class UICentral
 
                 For Each FolderItem As DiskFile In WoWUICentralFolder.GetFiles(False)
                     If FolderItem.Name.EndsWith(".VersionIndex") Then
-                        Dim Folders As Object = Split(GetFileContents(FolderItem.FullName), vbNewLine)
+                        Dim Folders As Object = GetFileContents(FolderItem.FullName).Split(New String() {vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
                         For Each FolderName As String In Folders
                             Dim sw As StreamWriter
                             Dim fs As FileStream
