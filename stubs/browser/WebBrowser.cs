@@ -137,7 +137,11 @@ namespace Mono.WebKit
             return open.Success ? start : -1;
         }
 
-        public IElement GetElementById(string id) => new Element(page, id).Find(out _) < 0 ? null : new Element(page, id);
+        public IElement GetElementById(string id)
+        {
+            var element = new Element(page, id);
+            return element.Find(out _) < 0 ? null : element;
+        }
 
         public string InnerHTML
         {
