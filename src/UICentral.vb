@@ -339,7 +339,7 @@ Public Class UICentral
         Dim inputStream(256) As Byte
         responseStream.Read(inputStream, 0, 256)
         response.Close()
-        Return System.Text.Encoding.ASCII.GetString(inputStream)
+        Return System.Text.Encoding.ASCII.GetString(inputStream).TrimEnd(Chr(0))
     End Function
 
     Public Function GetFileContents(ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As String
