@@ -86,8 +86,11 @@ Public Class UICentral
             For Each ModFolder As String In ModFolders
                 Directory.Delete(WoWPath & "\Interface\AddOns\" & ModFolder, True)
             Next
-        Catch ex As Exception
+        Catch ex As DirectoryNotFoundException
 
+        Catch ex As Exception
+            WebBrowser1.Document.GetElementById("yourmods").InnerHtml = "An error was encountered while attempting to remove the mod."
+            Exit Sub
         End Try
 
         Try
