@@ -50,14 +50,17 @@ Public Class UICentralUpdate
                     Do
                         ReadBytes = ReadStr.Read(ReadArray, 0, 1024)
                         TotalBytes = TotalBytes + ReadBytes
-                        Label2.Text = "A new version is avaliable. Downloading... (" & Math.Round((TotalBytes / fResp.ContentLength) * 100) & "%)"
-                        ProgressBar1.Value = Math.Round((TotalBytes / fResp.ContentLength) * 100)
+                        If fResp.ContentLength > 0 Then
+                            Label2.Text = "A new version is avaliable. Downloading... (" & Math.Round((TotalBytes / fResp.ContentLength) * 100) & "%)"
+                            ProgressBar1.Value = Math.Round((TotalBytes / fResp.ContentLength) * 100)
+                        End If
                         fstr.Write(ReadArray, 0, ReadBytes)
                         Application.DoEvents()
                     Loop While Not ReadBytes = 0
                     ReadStr.Close()
                     fstr.Close()
                 Catch
+                    fstr.Close()
                     Label2.Text = "Unable to download."
                     ProgressBar1.Value = 100
                     MsgBox("There was a problem while attempting to download the update.", MsgBoxStyle.Critical, "UI Central - Error")
