@@ -273,10 +273,10 @@ Public Class UICentral
                         Dim webRequest As Object = Net.WebRequest.Create(AppHttpPath & "/scansearch.php?folder=" & ModFolder.Name)
                         Dim response As Object = webRequest.GetResponse()
                         Dim responseStream As Object = response.GetResponseStream()
-                        Dim inputStream(1024) As Byte
-                        responseStream.Read(inputStream, 0, 1024)
+                        Dim responseBytes(1024) As Byte
+                        responseStream.Read(responseBytes, 0, 1024)
                         response.Close()
-                        Dim responseContents As Object = System.Text.Encoding.ASCII.GetString(inputStream).TrimEnd(Chr(0))
+                        Dim responseContents As Object = System.Text.Encoding.ASCII.GetString(responseBytes).TrimEnd(Chr(0))
                         Dim ModData As Object = Split(responseContents, ";")
 
                         If responseContents = "N" Then
@@ -339,10 +339,10 @@ Public Class UICentral
         Dim webRequest As Object = Net.WebRequest.Create(AppHttpPath & "/name.php?VersionDate=" & GetFileContents(WoWPath & "\UICentral\" & ID & ".VersionDate") & "&id=" & ID)
         Dim response As Object = webRequest.GetResponse()
         Dim responseStream As Object = response.GetResponseStream()
-        Dim inputStream(256) As Byte
-        responseStream.Read(inputStream, 0, 256)
+        Dim responseBytes(256) As Byte
+        responseStream.Read(responseBytes, 0, 256)
         response.Close()
-        Return System.Text.Encoding.ASCII.GetString(inputStream).TrimEnd(Chr(0))
+        Return System.Text.Encoding.ASCII.GetString(responseBytes).TrimEnd(Chr(0))
     End Function
 
     Public Function GetFileContents(ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As String
