@@ -285,7 +285,7 @@ Public Class UICentral
                             If MsgBox("Please confirm that you have the following mod installed:" & vbNewLine + ModData(2), MsgBoxStyle.YesNo + MsgBoxStyle.Question, "UI Central - Scan") = MsgBoxResult.Yes Then
                                 Dim ModID As Object = ModData(0)
                                 Dim VersionDate As Object = ModData(1)
-                                Dim VersioNName As Object = ModData(2)
+                                Dim VersionName As Object = ModData(2)
 
                                 Dim fs As FileStream
                                 Dim fs2 As FileStream
@@ -298,7 +298,7 @@ Public Class UICentral
 
                                 fs3 = New FileStream(WoWPath & "\UICentral\" + ModID + ".VersionName", FileMode.Create)
                                 Dim sw3 As New StreamWriter(fs3)
-                                sw3.Write(VersioNName)
+                                sw3.Write(VersionName)
                                 sw3.Close()
 
                                 Dim sw2 As StreamWriter
