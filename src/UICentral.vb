@@ -176,7 +176,7 @@ Public Class UICentral
             System.IO.Directory.CreateDirectory(WoWPath & "\UICentral\" & ModID)
 
             Dim ModZip As New ZipArchive(New DiskFile(WoWPath & "\UICentral\TEMP.TMP"))
-            CType(ModZip, AbstractFolder).CopyFilesTo(New DiskFolder(WoWPath & "\UICentral\" & ModID), True, True)
+            ModZip.CopyFilesTo(New DiskFolder(WoWPath & "\UICentral\" & ModID), True, True)
         Catch ex As Exception
             WebBrowser1.Document.GetElementById("view").InnerHtml &= "<br /><br /><b>Error while extracting.</b>"
             WebBrowser1.AllowNavigation = True
@@ -186,13 +186,13 @@ Public Class UICentral
         Dim ExtractLocation As DiskFolder
         If (New DiskFolder(WoWPath & "\UICentral\" & ModID & "\Interface\AddOns")).Exists Then
             ExtractLocation = New DiskFolder(WoWPath & "\UICentral\" & ModID & "\Interface\AddOns")
-            CType(ExtractLocation, AbstractFolder).CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
+            ExtractLocation.CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
         ElseIf (New DiskFolder(WoWPath & "\UICentral\" & ModID & "\AddOns")).Exists Then
             ExtractLocation = New DiskFolder(WoWPath & "\UICentral\" & ModID & "\AddOns")
-            CType(ExtractLocation, AbstractFolder).CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
+            ExtractLocation.CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
         Else
             ExtractLocation = New DiskFolder(WoWPath & "\UICentral\" & ModID)
-            CType(ExtractLocation, AbstractFolder).CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
+            ExtractLocation.CopyFilesTo(New DiskFolder(WoWPath & "\Interface\AddOns"), True, True)
         End If
 
         Dim fs As FileStream
