@@ -37,17 +37,17 @@ Public Class UICentral
     End Function
 
     Private Sub WebBrowser1_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WebBrowser1.DocumentCompleted
-        Dim Url As Object = e.Url.AbsoluteUri
+        Dim Url As String = e.Url.AbsoluteUri
 
-        If Url.ToString.Contains("index.php") Then
+        If Url.Contains("index.php") Then
             YourMods()
-        ElseIf Url.ToString.Contains("remove.php") Then
-            RemoveMod(Url.ToString.Split("=")(1))
-        ElseIf Url.ToString.Contains("scan.php") Then
+        ElseIf Url.Contains("remove.php") Then
+            RemoveMod(Url.Split("=")(1))
+        ElseIf Url.Contains("scan.php") Then
             ScanMods()
-        ElseIf Url.ToString.Contains("install.php") Then
-            Dim ModData As Object = Url.ToString.Split("=")
-            Dim InstallData As Object = ModData(2).ToString.Split(";")
+        ElseIf Url.Contains("install.php") Then
+            Dim ModData As String() = Url.Split("=")
+            Dim InstallData As String() = ModData(2).Split(";")
             InstallMod(InstallData(0), New Uri(InstallData(1)), InstallData(2), InstallData(3))
         End If
     End Sub
